@@ -96,8 +96,8 @@ Public Class WADHostFactory
             ' nested parameter of that type holds the name.
             lInjectedQueryViewDP.LoadXml("<bi:data_provider name='" & lDPrefNewname & _
                                           "' type='QUERY_VIEW_DATA_PROVIDER' xmlns:bi='http://xml.sap.com/2005/01/bi/wad/bisp' >" _
-                                          & "<bi:param name='INITIAL_STATE' value='" & lDPREP & "' >" _
-                                          & "<bi:param name='" & lDPREP & "' value='" & lDPREPNAME & "' />" _
+                                          & "<bi:param name='INITIAL_STATE' value='" & Security.SecurityElement.Escape(lDPREP) & "' >" _
+                                          & "<bi:param name='" & Security.SecurityElement.Escape(lDPREP) & "' value='" & Security.SecurityElement.Escape(lDPREPNAME) & "' />" _
                                           & "</bi:param></bi:data_provider>")
             Dim lInjectedQueryViewDPElement As XmlElement = lWebTemplate.InjectMDItem(lInjectedQueryViewDP.DocumentElement)
             DirectCast(lWebTemplate, IWebTemplateControllerCalls).AnnounceNewDataprovider(lInjectedQueryViewDPElement)
@@ -108,7 +108,7 @@ Public Class WADHostFactory
         lWebTemplate.TouchItemTagNode(iItemTagNode.GetAttribute("name"))
         ' This runs only after the loop has read REPORT_DATA_SOURCE. It strips that parameter
         ' from every binding, not only the new ones.
-        For Each lNewDP As XmlElement In iItemTagNode.SelectNodes("bi:param[@name='REPORT_DATA_BINDING_LIST']/bi:param[@name='REPORT_DATA_BINDING']/bi:param[@name='REPORT_DATA_SOURCE']", BINamespaceManager.xmlnsmgr)
+        For Each lNewDP As XmlElement In iItemTagNode.SelectNodes("bi:param[@name='REPORT_DATA_BINDING_LIST']/bi:param[@name='REPORT_DATA_BINDING']/bi:param[@name='REPORT_DATA_SOURCE']", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement).ToList
             lNewDP.ParentNode.RemoveChild(lNewDP)
         Next
         BExTrace.WriteLine(TraceLevel.Verbose, " End of dataprovider Creation ItemTag = ", iItemTagNode.OuterXml)

@@ -15,7 +15,7 @@ Public Class MaintainItemTests
 
     Private Const Template As String = "<bi:template xmlns:bi='http://xml.sap.com/2005/01/bi/wad/bisp'><bi:data_provider name='DP_1'/>" &
         "<bi:item name='ITEM_1'><bi:param name='REPORT_DATA_BINDING_LIST'>" &
-        "<bi:param name='REPORT_DATA_BINDING'><bi:param name='DATA_PROVIDER_REF' value='!NEW'/><bi:param name='REPORT_DATA_SOURCE' value='QUERY'><bi:param name='QUERY' value='Q_SALES'/></bi:param></bi:param>" &
+        "<bi:param name='REPORT_DATA_BINDING'><bi:param name='DATA_PROVIDER_REF' value='!NEW'/><bi:param name='REPORT_DATA_SOURCE' value='QUERY'><bi:param name='QUERY' value='Q&amp;&apos;SALES'/></bi:param></bi:param>" &
         "<bi:param name='REPORT_DATA_BINDING'><bi:param name='DATA_PROVIDER_REF' value='!NEW'/></bi:param>" &
         "<bi:param name='REPORT_DATA_BINDING'><bi:param name='DATA_PROVIDER_REF' value='DP_1'/><bi:param name='REPORT_DATA_SOURCE' value='QUERY'/></bi:param>" &
         "</bi:param></bi:item></bi:template>"
@@ -46,7 +46,7 @@ Public Class MaintainItemTests
         lDesigner.Answer = EnumMaintainItemRc.OK
         Assert.Equal(EnumMaintainItemRc.OK, Maintain())
         Const Provider As String = "/*/bi:data_provider[@type='QUERY_VIEW_DATA_PROVIDER']"
-        Assert.Equal({"INITIAL_STATE", "QUERY", "QUERY", "Q_SALES", "INITIAL_STATE", "%NV%", "%NV%", "%NV%"}, Values(Provider & "/bi:param//@*"))
+        Assert.Equal({"INITIAL_STATE", "QUERY", "QUERY", "Q&'SALES", "INITIAL_STATE", "%NV%", "%NV%", "%NV%"}, Values(Provider & "/bi:param//@*"))
         Dim lNames = Values(Provider & "/@name").ToList
         Assert.Equal(lNames.Append("DP_1"), Values("//bi:param[@name='DATA_PROVIDER_REF']/@value"))
         For Each lName In lNames
