@@ -108,8 +108,8 @@ Public Class WADHostFactory
         lWebTemplate.TouchItemTagNode(iItemTagNode.GetAttribute("name"))
         ' This runs only after the loop has read REPORT_DATA_SOURCE. It strips that parameter
         ' from every binding, not only the new ones.
-        For Each lNewDP As XmlElement In iItemTagNode.SelectNodes("bi:param[@name='REPORT_DATA_BINDING_LIST']/bi:param[@name='REPORT_DATA_BINDING']/bi:param[@name='REPORT_DATA_SOURCE']", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement).ToList
-            lNewDP.ParentNode.RemoveChild(lNewDP)
+        For Each lSource As XmlElement In iItemTagNode.SelectNodes("bi:param[@name='REPORT_DATA_BINDING_LIST']/bi:param[@name='REPORT_DATA_BINDING']/bi:param[@name='REPORT_DATA_SOURCE']", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement).ToList
+            lSource.ParentNode.RemoveChild(lSource)
         Next
         BExTrace.WriteLine(TraceLevel.Verbose, " End of dataprovider Creation ItemTag = ", iItemTagNode.OuterXml)
     End Sub
