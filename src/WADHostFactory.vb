@@ -82,22 +82,22 @@ Public Class WADHostFactory
 
         For Each lDPrefNew In lDataProviderList
             Dim lDPrefNewname As String 'will be unique DP
-            Dim lDPREPNAME As String
-            Dim lDPREP As String
-            lDPREP = WADServices.WADsBIXDoc.Simple.getParameterValueOrDefault(lDPrefNew, "REPORT_DATA_SOURCE", "%NV%")
+            Dim lSourceName As String
+            Dim lSourceType As String
+            lSourceType = WADServices.WADsBIXDoc.Simple.getParameterValueOrDefault(lDPrefNew, "REPORT_DATA_SOURCE", "%NV%")
             ' The source's name is read from a child parameter named after the source type. If
             ' REPORT_DATA_SOURCE is "X", the name comes from REPORT_DATA_SOURCE/X. "%NV%" is
             ' the default when either parameter is missing.
-            lDPREPNAME = WADServices.WADsBIXDoc.Simple.getParameterValueOrDefault(lDPrefNew, "REPORT_DATA_SOURCE/" & lDPREP, "%NV%")
+            lSourceName = WADServices.WADsBIXDoc.Simple.getParameterValueOrDefault(lDPrefNew, "REPORT_DATA_SOURCE/" & lSourceType, "%NV%")
             lDPrefNewname = WADServices.WADsBIXDoc.GenerateInitialName(iItemTagNode.OwnerDocument, WADServices.WADsBIXDoc.EnumNameType.DataProvider, Nothing)
-            BExTrace.WriteLine(TraceLevel.Verbose, " Injection of Dataprovider " & lDPrefNewname & "TECHNAME= " & lDPREPNAME & "  " & iItemTagNode.OuterXml)
+            BExTrace.WriteLine(TraceLevel.Verbose, " Injection of Dataprovider " & lDPrefNewname & "TECHNAME= " & lSourceName & "  " & iItemTagNode.OuterXml)
             Dim lInjectedQueryViewDP As New BExXMLDoc
             ' This mirrors the binding's layout: INITIAL_STATE holds the source type, and a
             ' nested parameter of that type holds the name.
             lInjectedQueryViewDP.LoadXml("<bi:data_provider name='" & lDPrefNewname & _
                                           "' type='QUERY_VIEW_DATA_PROVIDER' xmlns:bi='http://xml.sap.com/2005/01/bi/wad/bisp' >" _
-                                          & "<bi:param name='INITIAL_STATE' value='" & Security.SecurityElement.Escape(lDPREP) & "' >" _
-                                          & "<bi:param name='" & Security.SecurityElement.Escape(lDPREP) & "' value='" & Security.SecurityElement.Escape(lDPREPNAME) & "' />" _
+                                          & "<bi:param name='INITIAL_STATE' value='" & Security.SecurityElement.Escape(lSourceType) & "' >" _
+                                          & "<bi:param name='" & Security.SecurityElement.Escape(lSourceType) & "' value='" & Security.SecurityElement.Escape(lSourceName) & "' />" _
                                           & "</bi:param></bi:data_provider>")
             Dim lInjectedQueryViewDPElement As XmlElement = lWebTemplate.InjectMDItem(lInjectedQueryViewDP.DocumentElement)
             DirectCast(lWebTemplate, IWebTemplateControllerCalls).AnnounceNewDataprovider(lInjectedQueryViewDPElement)
